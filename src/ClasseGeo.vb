@@ -37,9 +37,9 @@ Public Class ClasseGeo
         mFalseNorthing = FN
         mCentralMeridian = CentralMeridian
         mScaleFactor = ScaleFactor
-        ' Scale at the true-scale latitude. A zero latitude gives 1, so the equator keeps true
-        ' scale.
-        mK0 = IIf(mTrueScaleLatitude = 0, 1, Math.Cos(mTrueScaleLatitude) / Math.Pow(1 - ecc2 * Math.Pow(Math.Sin(mTrueScaleLatitude), 2), 0.5))
+        ' Scale at the true-scale latitude, times the scale factor. A zero latitude gives 1, so
+        ' the equator keeps the scale factor.
+        mK0 = mScaleFactor * IIf(mTrueScaleLatitude = 0, 1, Math.Cos(mTrueScaleLatitude) / Math.Pow(1 - ecc2 * Math.Pow(Math.Sin(mTrueScaleLatitude), 2), 0.5))
 
     End Sub
 
@@ -70,9 +70,9 @@ Public Class ClasseGeo
         lonRad = Radianti(Coordinates.Longitude - mCentralMeridian)
 
         If mTrueScaleLatitude = 0 Then
-            k0 = 1.0
+            k0 = mScaleFactor
         Else
-            k0 = Math.Cos(mTrueScaleLatitude) / Math.Pow(1 - ecc2 * Math.Pow(Math.Sin(mTrueScaleLatitude), 2), 0.5)
+            k0 = mScaleFactor * Math.Cos(mTrueScaleLatitude) / Math.Pow(1 - ecc2 * Math.Pow(Math.Sin(mTrueScaleLatitude), 2), 0.5)
         End If
         ' Assigning to an Integer field rounds to whole metres. Values outside the Integer range
         ' throw OverflowException.
@@ -213,19 +213,19 @@ Public Class ClasseGeo
 
             For i As Integer = 0 To arr.Length - 1
                 If arr(i).Contains("central_meridian") Then
-                    prjparams.CentralMeridian = arr(i + 1)
+                    prjparams.CentralMeridian = Double.Parse(arr(i + 1), Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 If arr(i).Contains("standard_parallel_1") Then
-                    prjparams.StandardParallel = arr(i + 1)
+                    prjparams.StandardParallel = Double.Parse(arr(i + 1), Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 If arr(i).Contains("false_easting") Then
-                    prjparams.FalseEasting = arr(i + 1)
+                    prjparams.FalseEasting = Double.Parse(arr(i + 1), Globalization.CultureInfo.InvariantCulture)
                 End If
 
                 If arr(i).Contains("false_northing") Then
-                    prjparams.FalseNorthing = arr(i + 1)
+                    prjparams.FalseNorthing = Double.Parse(arr(i + 1), Globalization.CultureInfo.InvariantCulture)
                 End If
             Next
         End Using

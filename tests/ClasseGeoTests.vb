@@ -83,6 +83,16 @@ Public Class ClasseGeoTests
             Assert.Equal(500000.0, p.FalseEasting)
             Assert.Equal(0.0, p.FalseNorthing)
             Assert.Throws(Of FileNotFoundException)(Sub() geo.ReadPRJ(Path.Combine(folder, "none.shp")))
+
+            ' Values are written with a dot whatever the reader's culture.
+            Dim culture = Globalization.CultureInfo.CurrentCulture
+            Globalization.CultureInfo.CurrentCulture = New Globalization.CultureInfo("it-IT")
+            Try
+                File.WriteAllText(Path.Combine(folder, "dot.prj"), "PARAMETER[""central_meridian"",9.5]")
+                Assert.Equal(9.5, geo.ReadPRJ(Path.Combine(folder, "dot.shp")).CentralMeridian)
+            Finally
+                Globalization.CultureInfo.CurrentCulture = culture
+            End Try
         Finally
             Directory.Delete(folder, True)
         End Try
