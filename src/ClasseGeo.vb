@@ -124,17 +124,13 @@ Public Class ClasseGeo
     End Function
 
     Public Function Radianti(ByVal Gradi As Double) As Double
-        Dim localRadianti As Double
         'Conversione Gradi -----> Radianti
-        localRadianti = Gradi * (Math.PI / 180.0)
-        Return localRadianti
+        Return Gradi * (Math.PI / 180.0)
     End Function
 
     Public Function Gradi(ByVal Radianti As Double) As Double
-        Dim localGradi As Double
         'Conversione Radianti -----> Gradi
-        localGradi = Radianti * (180 / Math.PI)
-        Return localGradi
+        Return Radianti * (180 / Math.PI)
     End Function
 
     Public Function GradiNautici(ByVal Radianti As Double) As Double
